@@ -610,6 +610,12 @@ Public Class SYRILIADVI_2_USB3
     Private Sub usbDevices_DeviceRemoved(ByVal Sender As Object, ByVal e As EventArgs)
     End Sub
     Private Sub usbDevices_DeviceAdded(ByVal Sender As Object, ByVal e As EventArgs)
+        Dim fx3 As CyFX3Device = TryCast(CType(e, USBEventArgs).Device, CyFX3Device)
+        If fx3 Is Nothing OrElse Not fx3.IsBootLoaderRunning OrElse CyDeviceProgrammingInProgress Then Exit Sub
+        CyBootDevice = fx3
+        CyDeviceProgrammingInProgress = True
+        DownloadFirmwareInSPIEEPROM(CyBootDevice)
+        CyDeviceProgrammingInProgress = False
     End Sub
     ''' <summary>
     ''' Loads the boot programmer image into FX3 RAM so the device re-enumerates as a programmer. It

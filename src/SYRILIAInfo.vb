@@ -263,7 +263,7 @@ Partial Public Class SYRILIAInfo
 
 #Region "Private Sub_Functions"
 
-    Private Sub SYRILIAInfo_OnDeviceAttached(ByVal Sender As Object, ByVal Device As String)
+    Private Sub SYRILIAInfo_OnDeviceAttached(ByVal Sender As Object, ByVal Device As String) Handles MyBase.OnDeviceAttached
         ' This reconnects to the stored _DevicePathName, not to the Device argument, and only when
         ' auto-connect is on and no connection is open.
         If _AutoConnect AndAlso Not _isConnected Then
@@ -271,7 +271,7 @@ Partial Public Class SYRILIAInfo
         End If
     End Sub
 
-    Private Sub SYRILIAInfo_OnDeviceDisconnected(ByVal Sender As Object, ByVal Device As String)
+    Private Sub SYRILIAInfo_OnDeviceDisconnected(ByVal Sender As Object, ByVal Device As String) Handles MyBase.OnDeviceDisconnected
         ' Clearing this flag makes any retry loop in progress stop after its current attempt.
         _isConnected = False
     End Sub
@@ -623,8 +623,10 @@ Partial Public Class SYRILIAInfo
                 End If
             End If
 
-            ecode = GetFrameRateFX3(FPGAFrameRate)
-            _VideoFormatDetected.FrameRate = FPGAFrameRate / 100.0F
+            If ShouldCompute Then
+                ecode = GetFrameRateFX3(FPGAFrameRate)
+                _VideoFormatDetected.FrameRate = FPGAFrameRate / 100.0F
+            End If
 
 
             ' Locked takes part in the comparison, so a change in lock state alone raises
@@ -654,6 +656,19 @@ Partial Public Class SYRILIAInfo
 #End Region
 
 #Region "Object Construction and Destruction"
+
+    ''' <summary>
+    ''' Connects to DevicePathName, as ListSYRILIADevice gives it. With AutoConnect, the device is
+    ''' connected again when it is attached after a removal.
+    ''' </summary>
+    Public Sub New(ByVal DevicePathName As String, ByVal AutoConnect As Boolean)
+        MyBase.New()
+        InitializeComponent()
+        MyMutex = New System.Threading.Mutex()
+        _DevicePathName = DevicePathName
+        _AutoConnect = AutoConnect
+        _isConnected = Connect(_DevicePathName, False)
+    End Sub
 
     Private Sub SYRILIAInfo_Load(sender As Object, e As EventArgs)
 
