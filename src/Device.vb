@@ -7,7 +7,6 @@ Imports System.Text
 Public Class Device
 
 #Region "Constants and structures"
-    Private Const DIGCF_PRESENT As Int32 = &H2
     Private Const DIGCF_ALLCLASSES As Int32 = &H4
     Private Const CR_SUCCESS As Int32 = 0
     Private Const DN_HAS_PROBLEM As Int32 = &H400
@@ -33,10 +32,6 @@ Public Class Device
 
     <DllImport("setupapi.dll", EntryPoint:="SetupDiGetDeviceInstanceIdW", SetLastError:=True, CharSet:=CharSet.Unicode)>
     Private Shared Function SetupDiGetDeviceInstanceId(ByVal DeviceInfoSet As IntPtr, ByRef DeviceInfoData As SP_DEVINFO_DATA, ByVal DeviceInstanceId As StringBuilder, ByVal DeviceInstanceIdSize As Int32, ByRef RequiredSize As Int32) As Boolean
-    End Function
-
-    <DllImport("setupapi.dll", SetLastError:=True)>
-    Private Shared Function SetupDiDestroyDeviceInfoList(ByVal DeviceInfoSet As IntPtr) As Boolean
     End Function
 
     <DllImport("cfgmgr32.dll")>
@@ -72,7 +67,7 @@ Public Class Device
 
     Private Shared Function ListDevices(ByVal nonWorkingOnly As Boolean) As List(Of Device)
         Dim devices As New List(Of Device)
-        Dim deviceInfoSet As IntPtr = SetupDiGetClassDevs(IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, DIGCF_ALLCLASSES Or DIGCF_PRESENT)
+        Dim deviceInfoSet As IntPtr = SetupDiGetClassDevs(IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, DIGCF_ALLCLASSES Or DeviceManagement.DIGCF_PRESENT)
         If deviceInfoSet = New IntPtr(-1) Then Return devices
         Try
             Dim deviceInfo As New SP_DEVINFO_DATA
@@ -90,7 +85,7 @@ Public Class Device
                 memberIndex += 1
             End While
         Finally
-            SetupDiDestroyDeviceInfoList(deviceInfoSet)
+            DeviceManagement.SetupDiDestroyDeviceInfoList(deviceInfoSet)
         End Try
         Return devices
     End Function

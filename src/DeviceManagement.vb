@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 Public Class DeviceManagement
 
 #Region "Constants and structures"
-    Private Const DIGCF_PRESENT As Int32 = &H2
+    Friend Const DIGCF_PRESENT As Int32 = &H2
     Private Const DIGCF_DEVICEINTERFACE As Int32 = &H10
     Private Const DBT_DEVTYP_DEVICEINTERFACE As Int32 = 5
     Private Const DEVICE_NOTIFY_WINDOW_HANDLE As Int32 = 0
@@ -48,7 +48,7 @@ Public Class DeviceManagement
     End Function
 
     <DllImport("setupapi.dll", SetLastError:=True)>
-    Private Shared Function SetupDiDestroyDeviceInfoList(ByVal DeviceInfoSet As IntPtr) As Boolean
+    Friend Shared Function SetupDiDestroyDeviceInfoList(ByVal DeviceInfoSet As IntPtr) As Boolean
     End Function
 
     <DllImport("user32.dll", EntryPoint:="RegisterDeviceNotificationW", SetLastError:=True, CharSet:=CharSet.Unicode)>

@@ -663,6 +663,7 @@ Partial Public Class SYRILIAInfo
     ''' </summary>
     Public Sub New(ByVal DevicePathName As String, ByVal AutoConnect As Boolean)
         MyBase.New()
+        ' This call is required by the designer.
         InitializeComponent()
         MyMutex = New System.Threading.Mutex()
         _DevicePathName = DevicePathName

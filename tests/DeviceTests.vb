@@ -65,8 +65,11 @@ Public Class DeviceTests
         Dim exchanged As Integer = 0
         AddHandler Converter.OnTxReport, Sub(s, d) exchanged += 1
         AddHandler Converter.OnRxReport, Sub(s, d) exchanged += 1
+        Dim debugReports As New List(Of String)
+        AddHandler Converter.OnDebugReport, Sub(s, d) debugReports.Add(d)
         Assert.True(Converter.Startup())
         Assert.Equal({"connected " & devices(0)}, Reports)
+        Assert.Contains("  Product ID = 1", debugReports)
         Converter.CloseConnection()
         Assert.False(Converter.Connect("\\?\hid#vid_2997&pid_0009#absent"))
         Assert.True(Converter.Connect(devices(1)))

@@ -95,12 +95,17 @@ static void default_file(char *out, size_t size)
     }
 }
 
+/* Sets consecutive registers from first on to the hexadecimal values in rest. */
 static void set_registers(uint8_t *bank, size_t bank_size, unsigned first, char *rest)
 {
     char *end;
-    for (unsigned long value = strtoul(rest, &end, 16); end != rest && first < bank_size;
-         value = strtoul(rest, &end, 16))
-        bank[first++] = (uint8_t)value, rest = end;
+    while (first < bank_size) {
+        unsigned long value = strtoul(rest, &end, 16);
+        if (end == rest)
+            break;
+        bank[first++] = (uint8_t)value;
+        rest = end;
+    }
 }
 
 /* Loads the device file, again whenever the file named changes. */
