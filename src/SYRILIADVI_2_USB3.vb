@@ -2431,9 +2431,11 @@ leavefunction:
 
     ' Its recommonded to call this function right after the main form has been loaded to register a call-back function on Disconnect/Connect event
     Public Function Startup() As Boolean
-        ' Recreates MyHid and CommandBuilder before searching, so it also restores an instance
-        ' after Shutdown.
+        ' Recreates the helpers that Terminate clears before searching, so it also restores an
+        ' instance after Shutdown.
         Try
+            MyDebugging = New Debugging()
+            MyDeviceManagement = New DeviceManagement()
             MyHid = New Hid()
             InitializeDisplay()
             CommandBuilder = New HIDCommand()

@@ -77,10 +77,16 @@ Public Class DeviceTests
         Assert.Equal(HIDCommand.ErrorCode.HID_ACK, Converter.GetFX3Register(2, spiType))
         Assert.Equal(CByte(1), spiType)
         Assert.Equal(2, exchanged)
+        ' A second close, and the Shutdown after it, unregister a notification that is gone.
+        Converter.CloseConnection()
+        Converter.CloseConnection()
         Converter.Shutdown()
         Assert.Equal({"connected " & devices(0), "disconnected " & devices(0), "connected " & devices(1), "disconnected " & devices(1)}, Reports)
         Assert.Equal(HIDCommand.ErrorCode.HID_PC_EXCEPTION, Converter.GetFX3Register(2, spiType))
         Assert.Null(Converter.GetDeviceSPILocation(HIDCommand.SPILocationDesc.EDID))
+        Assert.True(Converter.Startup())
+        Assert.Equal(HIDCommand.ErrorCode.HID_ACK, Converter.GetFX3Register(2, spiType))
+        Assert.Equal(CByte(0), spiType)
     End Sub
 
     <Fact>

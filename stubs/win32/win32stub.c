@@ -527,15 +527,30 @@ int32_t CM_Get_DevNode_Status(uint32_t *status, uint32_t *problem, int32_t dev_i
 
 /* ---- user32.dll ---- */
 
-/* Windows' WM_DEVICECHANGE cannot reach a Mono window, so registering only hands out a handle. */
+/* Windows' WM_DEVICECHANGE cannot reach a Mono window, so registering only hands out a handle,
+   remembered until it is unregistered; a handle that is not registered fails as on Windows. */
+struct notification { struct notification *next; };
+static struct notification *notifications;
+
 void *RegisterDeviceNotificationW(void *recipient, void *filter, uint32_t flags)
 {
-    return recipient && filter ? malloc(1) : NULL;
+    struct notification *registered;
+    if (!recipient || !filter || !(registered = malloc(sizeof *registered)))
+        return NULL;
+    registered->next = notifications;
+    notifications = registered;
+    return registered;
 }
 
 int32_t UnregisterDeviceNotification(void *handle)
 {
-    free(handle);
-    return 1;
+    for (struct notification **link = &notifications; *link; link = &(*link)->next)
+        if (*link == handle) {
+            *link = (*link)->next;
+            free(handle);
+            return 1;
+        }
+    errno = ERROR_INVALID_HANDLE;
+    return 0;
 }
 
