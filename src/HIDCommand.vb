@@ -773,7 +773,7 @@ Public Class HIDCommand
 
         _Primitive(0) = MessageId
         _Primitive(1) = Command.HID_FPGA_RD_CMD
-        _Primitive(2) = &H5
+        _Primitive(2) = &H3
         _Primitive(3) = control
         _Primitive(4) = Register
         _Primitive(5) = Len

@@ -75,7 +75,7 @@ Public Class SYRILIADVI_2_USB3
     Dim EnableDebugConsoleWrite As Boolean = True
 
     ''' <summary>
-    ''' Returns the live CyUSB list itself, which is Nothing once Terminate has run.
+    ''' Returns the live CyUSB list itself, which is Nothing once Terminate has run, until Startup.
     ''' </summary>
     Public ReadOnly Property GetDeviceInBootmodeList() As USBDeviceList
         Get
@@ -101,12 +101,10 @@ Public Class SYRILIADVI_2_USB3
                 'Find out if it is the device we want to access.
                 If MyDeviceManagement.DeviceNameMatch(m, myDevicePathName) Then
                     RaiseEvent OnDebugReport(Me, "SYRILIA device removed.")
-                    ' OnDeviceDisconnected fires only if this instance was connected, so a removal
+                    ' CloseCommunications releases the stream and handle, and raises
+                    ' OnDeviceDisconnected only if this instance was connected, so a removal
                     ' seen before Connect or FindTheHid raises only the debug report.
-                    If myDeviceDetected Then
-                        RaiseEvent OnDeviceDisconnected(Me, myDevicePathName)
-                    End If
-                    myDeviceDetected = False
+                    CloseCommunications()
                 End If
 
             ElseIf m.WParam.ToInt32 = &H7 Then ' DBT_DEVNODES_CHANGED
@@ -545,6 +543,7 @@ Public Class SYRILIADVI_2_USB3
 
                                 DevicesList(myDeviceDetected) = devicePathName(memberIndex)
                                 myDeviceDetected += 1
+                                hidHandle.Close()
                             Else
                                 hidHandle.Close()
                             End If
@@ -1312,6 +1311,7 @@ Public Class SYRILIADVI_2_USB3
                 Dim Sum As ULong = 0
                 ' Files larger than the location are rejected before anything is written.
                 If lengthInByte > LocationInfo.Size Then
+                    readBinary.Close()
                     Return False
                 End If
                 If LocationInfo.Dextination = HIDCommand.SPILocationDesc.FPGA Then
@@ -1342,6 +1342,7 @@ Public Class SYRILIADVI_2_USB3
 
                         If (result <> HIDCommand.ErrorCode.HID_ACK) AndAlso (result <> HIDCommand.ErrorCode.HID_BUSY) Then
                             MessageBoxHIDErrorCode(result)
+                            readBinary.Close()
                             Return False
                         End If
                         If result = HIDCommand.ErrorCode.HID_BUSY Then BaseUtility.Time.Wait(10)
@@ -2436,6 +2437,11 @@ leavefunction:
         Try
             MyDebugging = New Debugging()
             MyDeviceManagement = New DeviceManagement()
+            If usbDevices Is Nothing Then
+                usbDevices = New USBDeviceList(CyConst.DEVICES_CYUSB)
+                AddHandler usbDevices.DeviceAttached, AddressOf usbDevices_DeviceAdded
+                AddHandler usbDevices.DeviceRemoved, AddressOf usbDevices_DeviceRemoved
+            End If
             MyHid = New Hid()
             InitializeDisplay()
             CommandBuilder = New HIDCommand()

@@ -87,6 +87,7 @@ Public Class DeviceTests
         Assert.True(Converter.Startup())
         Assert.Equal(HIDCommand.ErrorCode.HID_ACK, Converter.GetFX3Register(2, spiType))
         Assert.Equal(CByte(0), spiType)
+        Assert.NotNull(Converter.GetDeviceInBootmodeList)
     End Sub
 
     <Fact>

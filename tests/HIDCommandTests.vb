@@ -32,7 +32,7 @@ Public Class HIDCommandTests
     Public Sub FPGAPacketsSetTheDirectionBitAndCapTheirSize()
         Dim builder As New HIDCommand()
         ' A read sets bit 0 of the control byte and is cut to 58 bytes.
-        Assert.Equal(New Byte() {1, HIDCommand.Command.HID_FPGA_RD_CMD, 5, 3, 4, 58}, builder.BuildReadFPGA(2, 4, 100))
+        Assert.Equal(New Byte() {1, HIDCommand.Command.HID_FPGA_RD_CMD, 3, 3, 4, 58}, builder.BuildReadFPGA(2, 4, 100))
         ' A write clears it and sends 59 bytes at most.
         Dim data(69) As Byte
         data(58) = &H58

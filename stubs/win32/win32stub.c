@@ -191,8 +191,8 @@ static void run_command(Device *device, const uint8_t *request, uint8_t *answer)
         else if (p[0] == 0xFF) device->regs = device->first_regs; /* reset */
         else regs->fx3[p[0]] = p[1];
         break;
-    case FPGA_RD: /* control, register, count: the builder counts 5 */
-        if (length < 3) error = BAD_LENGTH;
+    case FPGA_RD: /* control, register, count */
+        if (length != 3) error = BAD_LENGTH;
         else if (!(p[0] & 1)) error = REG_ACCES_NOT_SUPPORTED;
         else if (p[2] == 0 || p[2] > 58) error = BAD_DATA_LENGTH;
         else if (p[1] + p[2] > 256) error = BAD_ADDR;
