@@ -711,8 +711,7 @@ Public Class HIDCommand
         _Primitive(0) = MessageId
         _Primitive(1) = Command.HID_SPI_RD_CMD
         _Primitive(2) = &H5
-        ' 0 is the value of SPI_EEPROM_PORT.
-        _Primitive(3) = &H0
+        _Primitive(3) = SPIPortSelect.SPI_EEPROM_PORT
         ' The address goes out as 3 big-endian bytes and bits above 23 are dropped, so &H7FF00 is
         ' sent as 07 FF 00.
         _Primitive(4) = (Address And &HFF0000) >> 16
@@ -732,7 +731,7 @@ Public Class HIDCommand
         _Primitive(1) = Command.HID_SPI_WR_CMD
         ' The length is the port byte + 3 address bytes + the data, so 56 data bytes give 60.
         _Primitive(2) = DataLen + 4
-        _Primitive(3) = 0
+        _Primitive(3) = SPIPortSelect.SPI_EEPROM_PORT
         _Primitive(4) = (Address And &HFF0000) >> 16
         _Primitive(5) = (Address And &HFF00) >> 8
         _Primitive(6) = (Address And &HFF)
@@ -748,7 +747,7 @@ Public Class HIDCommand
         _Primitive(0) = MessageId
         _Primitive(1) = Command.HID_SPI_ERASE_CMD
         _Primitive(2) = &H2
-        _Primitive(3) = 0
+        _Primitive(3) = SPIPortSelect.SPI_EEPROM_PORT
         ' Sector numbers follow the *_SECTOR constants. For example, sector 3 is where the FPGA
         ' region begins at &H30000.
         _Primitive(4) = Sector
