@@ -865,12 +865,12 @@ Public Class SYRILIADVI_2_USB3
 
                 ' Up to three reads; the initial HID_PC_EXCEPTION only forces the first attempt.
                 While (retryLeft > 0) And (result <> HIDCommand.ErrorCode.HID_ACK)
-                    result = GetFX3Register(&H2, RegisterValue)
+                    result = GetFX3Register(HIDCommand.FX3Register.SPIType, RegisterValue)
                     retryLeft -= 1
                 End While
 
                 If result = HIDCommand.ErrorCode.HID_ACK Then
-                    If RegisterValue = &H0 Then
+                    If RegisterValue = HIDCommand.EEPROM.M25P40 Then
                         If Location = HIDCommand.SPILocationDesc.EDID Then
                             Return CommandBuilder.EDIDInM25P40
                         ElseIf Location = HIDCommand.SPILocationDesc.FX3 Then
@@ -880,7 +880,7 @@ Public Class SYRILIADVI_2_USB3
                         Else
                             Return Nothing
                         End If
-                    ElseIf RegisterValue = &H1 Then
+                    ElseIf RegisterValue = HIDCommand.EEPROM.M25P80 Then
                         If Location = HIDCommand.SPILocationDesc.EDID Then
                             Return CommandBuilder.EDIDInM25P80
                         ElseIf Location = HIDCommand.SPILocationDesc.FX3 Then
@@ -1907,14 +1907,14 @@ Public Class SYRILIADVI_2_USB3
             frameRate = 0
             Dim value As Byte
             Dim result As HIDCommand.ErrorCode
-            result = GetFX3Register(9, value)
+            result = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_MSB, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate = (CUShort(value) << 8)
             Else
                 Return False
             End If
 
-            result = GetFX3Register(10, value)
+            result = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_LSB, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate = frameRate + (value)
                 Return True
@@ -1939,14 +1939,14 @@ Public Class SYRILIADVI_2_USB3
             frameRate = 0
             Dim value As Byte
             Dim res As HIDCommand.ErrorCode = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
-            res = GetFX3Register(9, value)
+            res = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_MSB, value)
             If res = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate = (CUShort(value) << 8)
             Else
                 Return res
             End If
 
-            res = GetFX3Register(10, value)
+            res = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_LSB, value)
             If res = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate = frameRate + (value)
                 Return HIDCommand.ErrorCode.HID_ACK
@@ -1978,35 +1978,35 @@ Public Class SYRILIADVI_2_USB3
             Dim value As Byte
             Dim answer As HIDCommand.ErrorCode
 
-            answer = GetFX3Register(5, value)
+            answer = GetFX3Register(HIDCommand.FX3Register.REG_WIDTH_MSB, value)
             If answer = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActivesPixel = (CUShort(value) << 8)
             Else
                 Return answer
             End If
 
-            answer = GetFX3Register(6, value)
+            answer = GetFX3Register(HIDCommand.FX3Register.REG_WIDTH_LSB, value)
             If answer = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActivesPixel = VideoInput.ActivesPixel + (value)
             Else
                 Return answer
             End If
 
-            answer = GetFX3Register(7, value)
+            answer = GetFX3Register(HIDCommand.FX3Register.REG_HEIGHT_MSB, value)
             If answer = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActiveLinesF0 = (CUShort(value) << 8)
             Else
                 Return answer
             End If
 
-            answer = GetFX3Register(8, value)
+            answer = GetFX3Register(HIDCommand.FX3Register.REG_HEIGHT_LSB, value)
             If answer = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActiveLinesF0 = VideoInput.ActiveLinesF0 + (value)
             Else
                 Return answer
             End If
 
-            answer = GetFX3Register(&HB, value)
+            answer = GetFX3Register(HIDCommand.FX3Register.REG_VIDEO_GENERAL, value)
             If answer = HIDCommand.ErrorCode.HID_ACK Then
                 If (&H1 And value) <> 0 Then
                     VideoInput.Locked = 1
@@ -2109,9 +2109,9 @@ Public Class SYRILIADVI_2_USB3
             result = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
             ' Major from FX3 register 0 and Minor from register 1. Minor is read only if Major
             ' succeeded.
-            result = GetFX3Register(0, version.Major)
+            result = GetFX3Register(HIDCommand.FX3Register.VersionMajor, version.Major)
             If result = HIDCommand.ErrorCode.HID_ACK Then
-                result = GetFX3Register(1, version.Minor)
+                result = GetFX3Register(HIDCommand.FX3Register.VersionMinor, version.Minor)
             End If
             Return result
 
@@ -2127,7 +2127,7 @@ Public Class SYRILIADVI_2_USB3
             Dim value As Byte = 0
             version.Major = 0
             version.Minor = 0
-            result = GetFX3Register(3, value)
+            result = GetFX3Register(HIDCommand.FX3Register.FPGAVersion, value)
             ' &HFF means no version. The fields stay 0.0 while the result is still ACK. Example:
             ' &H23 gives 2.3.
             If (result = HIDCommand.ErrorCode.HID_ACK) AndAlso (value <> &HFF) Then
@@ -2166,7 +2166,7 @@ Public Class SYRILIADVI_2_USB3
         Try
             Dim result As HIDCommand.ErrorCode
             Dim value As Byte = 0
-            result = GetFX3Register(12, value)
+            result = GetFX3Register(HIDCommand.FX3Register.EDID_VERSION, value)
             ' version is left unchanged on failure.
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 version = value
@@ -2490,14 +2490,14 @@ leavefunction:
 
         Dim result As HIDCommand.ErrorCode
         Dim currValue As Byte
-        result = GetFX3Register(4, currValue)
+        result = GetFX3Register(HIDCommand.FX3Register.GeneralRegister, currValue)
         If (result = HIDCommand.ErrorCode.HID_ACK) Then
-            currValue = currValue Or CByte(1)
+            currValue = currValue Or HIDCommand.REG_GENERAL_STOP_FPGA_DOWNLOAD
         Else
             Return result
         End If
 
-        result = SetFX3Register(4, currValue)
+        result = SetFX3Register(HIDCommand.FX3Register.GeneralRegister, currValue)
         Return result
 
     End Function
@@ -2506,21 +2506,21 @@ leavefunction:
     Public Function GetHMDIRxMapAddress(ByVal map As HIDCommand.HDMIRxMap) As Byte
         Select Case map
             Case HIDCommand.HDMIRxMap.IO
-                Return &H98                 ' found in  BAR_IO.m$ or HDMITXRX.h
+                Return HIDCommand.AVD7612_I2C_ADDRESS_IO ' found in  BAR_IO.m$ or HDMITXRX.h
             Case HIDCommand.HDMIRxMap.CEC
-                Return &H80                 ' found in  BAR_CEC.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_CEC ' found in  BAR_CEC.m$
             Case HIDCommand.HDMIRxMap.INFO
-                Return &H7C                 ' found in  BAR_INFO.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_INFO ' found in  BAR_INFO.m$
             Case HIDCommand.HDMIRxMap.DPLL
-                Return &H4C                 ' found in  BAR_DPLL.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_DPLL ' found in  BAR_DPLL.m$
             Case HIDCommand.HDMIRxMap.KSV
-                Return &H64                 ' found in  BAR_KSV.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_KSV ' found in  BAR_KSV.m$
             Case HIDCommand.HDMIRxMap.EDID
-                Return &H6C                 ' found in  BAR_EDID.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_EDID ' found in  BAR_EDID.m$
             Case HIDCommand.HDMIRxMap.HDMI
-                Return &H68                 ' found in  BAR_HDMI.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_HDMI ' found in  BAR_HDMI.m$
             Case HIDCommand.HDMIRxMap.CP
-                Return &H44                 ' found in  BAR_CP.m$
+                Return HIDCommand.AVD7612_I2C_ADDRESS_CP ' found in  BAR_CP.m$
             ' An unmapped value throws instead of returning an address.
             Case Else
                 Throw New System.Exception("GetGUISelectedHMDIRxMapAddress: cbxHDMIRxMap as an invalid index!:")
