@@ -1705,21 +1705,21 @@ Public Class SYRILIADVI_2_USB3
     ' Output
     '   result of calling class
     Public Function GetLineRate(ByRef LineRate As UInt16) As Boolean
-        ' Address 1 supplies the low byte and address 2 the high byte, whatever the variable names
-        ' say. Example: 1 = &H34 and 2 = &H12 gives &H1234 = 4660.
+        ' Address 1 supplies the low byte and address 2 the high byte. Example: 1 = &H34 and 2 =
+        ' &H12 gives &H1234 = 4660.
         Try
             Dim value As Byte
             Dim controlReg As Byte = &H3 ' SDRAM_READ_BLOCK_CONTROL
-            Dim MSBAddr As Byte = 1
-            Dim LSBAddr As Byte = 2
+            Dim LSBAddr As Byte = HIDCommand.FPGAStatRegister.LineRatesLSB
+            Dim MSBAddr As Byte = HIDCommand.FPGAStatRegister.LineRatesMSB
             Dim result As HIDCommand.ErrorCode
-            result = GetFPGARegister(controlReg, MSBAddr, value)
+            result = GetFPGARegister(controlReg, LSBAddr, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 LineRate = value
             Else
                 Return False
             End If
-            result = GetFPGARegister(controlReg, LSBAddr, value)
+            result = GetFPGARegister(controlReg, MSBAddr, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 LineRate = LineRate + (CUShort(value) << 8)
             Else
@@ -1744,17 +1744,17 @@ Public Class SYRILIADVI_2_USB3
         Try
             Dim value As Byte
             Dim controlReg As Byte = &H3 ' SDRAM_READ_BLOCK_CONTROL
-            Dim MSBAddr As Byte = 1
-            Dim LSBAddr As Byte = 2
-            Dim MSBAddrExt As Byte = &H10
+            Dim LSBAddr As Byte = HIDCommand.FPGAStatRegister.LineRatesLSB
+            Dim MSBAddr As Byte = HIDCommand.FPGAStatRegister.LineRatesMSB
+            Dim FractAddr As Byte = HIDCommand.FPGAStatRegister.LineRatesFract
             Dim result As HIDCommand.ErrorCode
-            result = GetFPGARegister(controlReg, MSBAddr, value)
+            result = GetFPGARegister(controlReg, LSBAddr, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 LineRate = value
             Else
                 Return False
             End If
-            result = GetFPGARegister(controlReg, LSBAddr, value)
+            result = GetFPGARegister(controlReg, MSBAddr, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 LineRate = LineRate + (CUShort(value) << 8)
             Else
@@ -1762,7 +1762,7 @@ Public Class SYRILIADVI_2_USB3
                 Return False
             End If
 
-            result = GetFPGARegister(controlReg, MSBAddrExt, value)
+            result = GetFPGARegister(controlReg, FractAddr, value)
             If result = HIDCommand.ErrorCode.HID_ACK Then
                 ' CULng is needed because a Double cannot be shifted.
                 LineRate = ((CULng(LineRate) << 8) + value)
@@ -1791,7 +1791,7 @@ Public Class SYRILIADVI_2_USB3
         Try
             Dim value As Byte = 0
             Dim res As HIDCommand.ErrorCode
-            res = GetFPGARegister(3, 3, value)
+            res = GetFPGARegister(3, HIDCommand.FPGAStatRegister.FixedAB, value)
             If (res = HIDCommand.ErrorCode.HID_ACK) AndAlso (value = &HAB) Then
                 Return True
             Else
