@@ -58,9 +58,9 @@ Public Class SYRILIADVI_2_USB3
     Dim US3VendorIdCypress As String = "04B4"
     Dim US3ProductIdCypress As String = "00FA"
     Dim US3VendorIdSyrilia As String = "2997"
-    Dim US3ProductIGalvirix As String = "0001"
-    Dim US3ProductIDalmevel As String = "0002"
-    Dim US3ProductIGalvirix4K As String = "0004"
+    Dim US3ProductIdGalvirix As String = "0001"
+    Dim US3ProductIdDalmevel As String = "0002"
+    Dim US3ProductIdGalvirix4K As String = "0004"
 
     ''' <summary>
     ''' The ID strings are parsed as hexadecimal, so "04B4" becomes 1204 and "2997" becomes 10647.
@@ -69,9 +69,9 @@ Public Class SYRILIADVI_2_USB3
     Dim VendorIDCypress As Integer = Int32.Parse(US3VendorIdCypress, Globalization.NumberStyles.AllowHexSpecifier)
     Dim ProductIDCypress As Integer = Int32.Parse(US3ProductIdCypress, Globalization.NumberStyles.AllowHexSpecifier)
     Dim VendorIDNIGENI As Integer = Int32.Parse(US3VendorIdSyrilia, Globalization.NumberStyles.AllowHexSpecifier)
-    Dim ProductIDGalvirix As Integer = Int32.Parse(US3ProductIGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
-    Dim ProductIDDalmevel As Integer = Int32.Parse(US3ProductIGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
-    Dim ProductIDGalvirix4K As Integer = Int32.Parse(US3ProductIGalvirix4K, Globalization.NumberStyles.AllowHexSpecifier)
+    Dim ProductIDGalvirix As Integer = Int32.Parse(US3ProductIdGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
+    Dim ProductIDDalmevel As Integer = Int32.Parse(US3ProductIdGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
+    Dim ProductIDGalvirix4K As Integer = Int32.Parse(US3ProductIdGalvirix4K, Globalization.NumberStyles.AllowHexSpecifier)
     Dim EnableDebugConsoleWrite As Boolean = True
 
     ''' <summary>
@@ -498,15 +498,15 @@ Public Class SYRILIADVI_2_USB3
         Dim US3VendorIdCypress As String = "04B4"
         Dim US3ProductIdCypress As String = "00FA"
         Dim US3VendorIdSyrilia As String = "2997"
-        Dim US3ProductIGalvirix As String = "0001"
-        Dim US3ProductIDalmevel As String = "0002"
-        Dim US3ProductIGalvirix4K As String = "0004"
+        Dim US3ProductIdGalvirix As String = "0001"
+        Dim US3ProductIdDalmevel As String = "0002"
+        Dim US3ProductIdGalvirix4K As String = "0004"
         Dim VendorIDCypress As Integer = Int32.Parse(US3VendorIdCypress, Globalization.NumberStyles.AllowHexSpecifier)
         Dim ProductIDCypress As Integer = Int32.Parse(US3ProductIdCypress, Globalization.NumberStyles.AllowHexSpecifier)
         Dim VendorIDNIGENI As Integer = Int32.Parse(US3VendorIdSyrilia, Globalization.NumberStyles.AllowHexSpecifier)
-        Dim ProductIDGalvirix As Integer = Int32.Parse(US3ProductIGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
-        Dim ProductIDDalmevel As Integer = Int32.Parse(US3ProductIGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
-        Dim ProductIDGalvirix4K As Integer = Int32.Parse(US3ProductIGalvirix4K, Globalization.NumberStyles.AllowHexSpecifier)
+        Dim ProductIDGalvirix As Integer = Int32.Parse(US3ProductIdGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
+        Dim ProductIDDalmevel As Integer = Int32.Parse(US3ProductIdGalvirix, Globalization.NumberStyles.AllowHexSpecifier)
+        Dim ProductIDGalvirix4K As Integer = Int32.Parse(US3ProductIdGalvirix4K, Globalization.NumberStyles.AllowHexSpecifier)
         Try
             ' Set the Hid GUID
             Hid.HidD_GetHidGuid(hidGuid)
@@ -634,22 +634,22 @@ Public Class SYRILIADVI_2_USB3
             RaiseEvent OnSYRILIAActionReport(Me, "Downloading Cypress Boot Programmer...")
             Application.DoEvents()
             Dim fx3ErrorCode As FX3_FWDWNLOAD_ERROR_CODE = 0
-            Dim fwIageFileName As String
+            Dim fwImageFileName As String
             ' The image is looked for next to the executable first, then two directories above it.
             Dim fx3BootImageImageDirectory = System.IO.Path.Combine(Directory.GetParent(Application.ExecutablePath).FullName, "CyBootProgrammer.img")
             '
             ' THIS CODE FIND THE CyBooter.img For Source code during development
             Dim fx3BootImageSourceDirectory = System.IO.Path.Combine(Directory.GetParent(Application.ExecutablePath).FullName, "..\\..\\CyBootProgrammer.img")
-            fwIageFileName = Nothing
+            fwImageFileName = Nothing
             If File.Exists(fx3BootImageImageDirectory) Then
-                fwIageFileName = fx3BootImageImageDirectory
+                fwImageFileName = fx3BootImageImageDirectory
             ElseIf File.Exists(fx3BootImageSourceDirectory) Then
-                fwIageFileName = fx3BootImageSourceDirectory
+                fwImageFileName = fx3BootImageSourceDirectory
             Else
                 MessageBox.Show("Can't find the file", "CyBootProgrammer.img")
                 Return False
             End If
-            fx3ErrorCode = fx3.DownloadFw(fwIageFileName, FX3_FWDWNLOAD_MEDIA_TYPE.RAM) ' There are two binary images that can be loaded. Storage media can be choosen here. 
+            fx3ErrorCode = fx3.DownloadFw(fwImageFileName, FX3_FWDWNLOAD_MEDIA_TYPE.RAM) ' There are two binary images that can be loaded. Storage media can be choosen here. 
             RaiseEvent OnSYRILIAActionReport(Me, "Programming of Boot Programmer " & fx3.GetFwErrorString(fx3ErrorCode))
             Application.DoEvents()
             ' Only FAILED aborts. Any other code is reported and treated as success.
