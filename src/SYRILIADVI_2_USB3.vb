@@ -985,7 +985,7 @@ Public Class SYRILIADVI_2_USB3
 
             ' FileMode.Create truncates an existing file, so a failed read leaves a partial file
             ' behind.
-            Dim readBinary As New BinaryWriter(File.Open(Filename, FileMode.Create), System.Text.Encoding.Default)
+            Dim writeBinary As New BinaryWriter(File.Open(Filename, FileMode.Create), System.Text.Encoding.Default)
 
             ' 59 bytes per request (MAX_STEP - 4). A Size of 200 reads 59, 59, 59 and 23.
             Dim myByteArray(MAX_STEP - 4 - 1) As Byte
@@ -1026,7 +1026,7 @@ Public Class SYRILIADVI_2_USB3
                         End While
                         ' Only Len bytes are written, because the buffer stays 59 bytes long even
                         ' for the shorter last chunk.
-                        readBinary.Write(myByteArray, 0, Len)
+                        writeBinary.Write(myByteArray, 0, Len)
 
                         Address += Len
                         TotalRead += Len
@@ -1045,7 +1045,7 @@ Public Class SYRILIADVI_2_USB3
             Catch ex As Exception
                 Return False
             Finally
-                readBinary.Close()
+                writeBinary.Close()
             End Try
 
             Return True
@@ -1196,7 +1196,7 @@ Public Class SYRILIADVI_2_USB3
 
             ' A missing file returns False without touching the device.
             If My.Computer.FileSystem.FileExists(Filename) Then
-                Dim writeBinary As New BinaryReader(File.Open(Filename, FileMode.Open), System.Text.Encoding.Default)
+                Dim readBinary As New BinaryReader(File.Open(Filename, FileMode.Open), System.Text.Encoding.Default)
 
                 Dim myByteArray(MAX_STEP - 4 - 1) As Byte
                 Dim myByteArrayStr(MAX_STEP - 4 - 1) As Byte
@@ -1210,12 +1210,12 @@ Public Class SYRILIADVI_2_USB3
                     Dim Address As ULong = SPILocation.FirstAddressActive
                     ' Same 256-byte header offset used in SPILocationProgramFromFile and
                     ' SPILocationSaveAs.
-                    Const HARDWARE_MAX_SECTOR As ULong = 256
+                    Const FPGA_HEADER_OFFSET As ULong = 256
                     Dim TotalRead As ULong = 0
                     Dim Len As Integer
                     Dim check As Boolean = False
                     If SPILocation.Dextination = HIDCommand.SPILocationDesc.FPGA Then
-                        Address += HARDWARE_MAX_SECTOR
+                        Address += FPGA_HEADER_OFFSET
                     End If
 
                     ' A file larger than the location cannot match, so it fails before any device
@@ -1231,7 +1231,7 @@ Public Class SYRILIADVI_2_USB3
                         Len = 0
                         ' Reads up to 59 bytes; the last chunk is shorter, and only Len bytes are
                         ' compared.
-                        Len = writeBinary.Read(myByteArray, 0, MAX_STEP - 4)
+                        Len = readBinary.Read(myByteArray, 0, MAX_STEP - 4)
                         If Len > 0 Then
 
                             Dim result As HIDCommand.ErrorCode = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
@@ -1266,14 +1266,14 @@ Public Class SYRILIADVI_2_USB3
                         ProgressBar.Value = (TotalRead * 100) / lengthInByte
                         Application.DoEvents()
 
-                    Loop While (writeBinary.PeekChar() <> -1) AndAlso (TotalRead < SPILocation.Size)
+                    Loop While (readBinary.PeekChar() <> -1) AndAlso (TotalRead < SPILocation.Size)
                     ProgressBar.Value = 100
                     Application.DoEvents()
 
                 Catch ex As Exception
                     Return False
                 Finally
-                    writeBinary.Close()
+                    readBinary.Close()
                 End Try
 
                 Return True
