@@ -1890,7 +1890,7 @@ Public Class SYRILIADVI_2_USB3
                 frameRate = -1
                 Return False
             End If
-            frameRate = CDbl(LineRateinHz) / CDbl(format.TotalLine)
+            frameRate = LineRateinHz / format.TotalLine
             Return True
         Catch ex As Exception
             Return False
@@ -2044,7 +2044,7 @@ Public Class SYRILIADVI_2_USB3
                     Return HIDCommand.ErrorCode.HID_ACK
                 End If
 
-                VideoInput.ActivesPixel = (CUShort(value And CUShort(&H1F)) << 8)
+                VideoInput.ActivesPixel = (CUShort(value And &H1F) << 8)
                 answer = GetFX3I2CRegister(I2CID, 8, value)
                 If answer <> HIDCommand.ErrorCode.HID_ACK Then
                     Return answer
@@ -2055,7 +2055,7 @@ Public Class SYRILIADVI_2_USB3
                 If answer <> HIDCommand.ErrorCode.HID_ACK Then
                     Return answer
                 End If
-                VideoInput.ActiveLinesF0 = (CUShort(value And CUShort(&H1F)) << 8)
+                VideoInput.ActiveLinesF0 = (CUShort(value And &H1F) << 8)
 
                 answer = GetFX3I2CRegister(I2CID, 10, value)
                 If answer <> HIDCommand.ErrorCode.HID_ACK Then
@@ -2081,7 +2081,7 @@ Public Class SYRILIADVI_2_USB3
                 End If
                 ' 14-bit total from registers 38 (low 6 bits) and 39, then halved. Example: &H08
                 ' and &HCA give 2250, which becomes 1125.
-                VideoInput.TotalLine = (CUShort(value And CUShort(&H3F)) << 8)
+                VideoInput.TotalLine = (CUShort(value And &H3F) << 8)
 
                 answer = GetFX3I2CRegister(I2CID, 39, value)
                 If answer <> HIDCommand.ErrorCode.HID_ACK Then

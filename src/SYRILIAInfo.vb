@@ -347,7 +347,6 @@ Partial Public Class SYRILIAInfo
         Try
             Dim ecode As HIDCommand.ErrorCode
             Dim RetryCount As Integer = 0
-            Dim ShouldExit As Boolean = True
 
             ' While disconnected, all stored version data is cleared. The event fires only if
             ' something was not already cleared, so repeated calls stay quiet.
@@ -491,7 +490,6 @@ Partial Public Class SYRILIAInfo
         Try
             Dim ecode As HIDCommand.ErrorCode
             Dim RetryCount As Integer = 0
-            Dim ShouldExit As Boolean = True
 
             ' While disconnected, the stored size and rate are zeroed. The event fires only if one
             ' of them was not already zero.
