@@ -1,5 +1,5 @@
 ''' <summary>
-''' The device jobs of SYRILIADVI_2_USB3, run on the simulated converters of the Windows stand-in
+''' The device operations of SYRILIADVI_2_USB3, run on the simulated converters of the Windows stand-in
 ''' (stubs/win32): the first (PID 0001) and the second (PID 0002) of its device file.
 ''' </summary>
 Public Class DeviceTests
