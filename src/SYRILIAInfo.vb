@@ -599,17 +599,18 @@ Partial Public Class SYRILIAInfo
                             ' reading never reaches the division.
                             If VideoHTotal > 0 Then
                                 ' For example, a VideoHTotal of 1,000,000 gives 256 / 0.01 =
-                                ' 25,600. That is below the 27,000 limit for 1920-wide input but
-                                ' above the 18,000 limit (27000 / 1.5) for 1280-wide input.
+                                ' 25,600. That is below the 1080p24 line rate (27,000) that limits
+                                ' 1920-wide input but above the 720p24 one (18,000) for 1280-wide
+                                ' input.
                                 Dim ComputedClockFrequency As Double = 256 / (VideoHTotal * 0.00000001)
                                 ' A low computed clock at these widths is reported as 1080 or 720
                                 ' lines at 23.98 fps, in place of the size read above.
-                                If FPGAVideoFormat.ActivesPixel = 1920 AndAlso ComputedClockFrequency < 27000 Then
+                                If FPGAVideoFormat.ActivesPixel = 1920 AndAlso ComputedClockFrequency < HIDCommand.LINE_RATE_1080p24 Then
                                     FPGAVideoFormat.TotalLine = 1125
                                     _VideoFormatDetected.Height = 1080
                                     _VideoFormatDetected.FrameRate = 23.98
                                     ShouldCompute = False
-                                ElseIf FPGAVideoFormat.ActivesPixel = 1280 AndAlso ComputedClockFrequency < 27000 / 1.5 Then
+                                ElseIf FPGAVideoFormat.ActivesPixel = 1280 AndAlso ComputedClockFrequency < HIDCommand.LINE_RATE_720p24 Then
                                     FPGAVideoFormat.TotalLine = 750
                                     _VideoFormatDetected.Height = 720
                                     _VideoFormatDetected.FrameRate = 23.98
