@@ -118,10 +118,9 @@ Public Class HIDCommand
             _LastSector = LastSector
             _Size = Size
             _FirstAddressActive = FirstActiveAddress
-            ' A page is 256 bytes (&H100, the same as EEPROM_FX3_BYTE_PER_PAGE), so page &H300
-            ' gives &H30000. For the EDID entries this gives &H701 x &H100 = &H70100, which
-            ' differs from FirstAddressActive (&H7FF00).
-            _LocationStartAddress = _FirstPage * &H100UL
+            ' A page is 256 bytes, so page &H300 gives &H30000. For the EDID entries this gives
+            ' &H701 x &H100 = &H70100, which differs from FirstAddressActive (&H7FF00).
+            _LocationStartAddress = _FirstPage * EEPROM_FX3_BYTE_PER_PAGE
             DestinationValue = Destination
         End Sub
 
